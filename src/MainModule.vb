@@ -172,7 +172,7 @@ Module MainModule
             If (Not (Directory.Exists(SADir + "\Old"))) Then Directory.CreateDirectory(SADir + "\Old")
             ' The backup is taken before conversion and overwrites an earlier one;
             ' ConvertFSKPortSettings then reads its values from it.
-            If (File.Exists(SADir + "\FSKPortSettings.xml")) Then File.Copy(SADir + "\FSKPortSettings.xml", SADir + "\Old\FSKPortSettings.xml", True)
+            If (File.Exists(SADir + "\fskportsettings.xml")) Then File.Copy(SADir + "\fskportsettings.xml", SADir + "\Old\fskportsettings.xml", True)
             ConvertFSKPortSettings(SADir)
           End If
         End If
