@@ -152,10 +152,11 @@ Module MainModule
     ' An account argument is required; without one this throws before any profile is touched.
     Dim softAccount As String = args(0)
     Dim usersRoot As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-    ' Splits the local application data path at the current user name, e.g.
+    ' Splits the local application data path at the current user's profile folder, e.g.
     ' C:\Users\name\AppData\Local gives C:\Users\ and \AppData\Local, so the same tail can be
     ' joined to every profile folder.
-    Dim userRootSplit() As String = Regex.Split(usersRoot, Environment.UserName)
+    Dim userProfile As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
+    Dim userRootSplit() As String = {userProfile.Substring(0, userProfile.Length - Path.GetFileName(userProfile).Length), usersRoot.Substring(userProfile.Length)}
     Dim rootDir As String = userRootSplit(0)
     Dim userFolder As String = userRootSplit(1)
     Dim dirInfo As New DirectoryInfo(rootDir)

@@ -15,6 +15,7 @@ Public Class MigrateFSKPortTests
         Dim original As String = Settings("COM3", "maybe", "False")
         Dim settingsFile As String = tree.AddSettings("bob", original)
         Dim backup As String = tree.AddSettings("bob", Settings("COM9", "True", "True"), "Old")
+        tree.UserName = "Current"
 
         Assert.Equal(0, tree.Run("carol"))
 

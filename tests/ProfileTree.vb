@@ -8,6 +8,8 @@ Public Class ProfileTree
     Implements IDisposable
 
     Public Const CurrentUser As String = "current"
+    ' USER for the run; a profile folder's name need not be its user's name.
+    Public UserName As String = CurrentUser
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "Users")
 
     Public Sub New()
@@ -43,7 +45,7 @@ Public Class ProfileTree
         Dim exe As String = GetType(FSKPortSettingsXML).Assembly.Location
         Dim start As New ProcessStartInfo("mono", """" + exe + """ " + String.Join(" ", args)) With {.UseShellExecute = False}
         start.EnvironmentVariables("HOME") = Path.Combine(Root, CurrentUser)
-        start.EnvironmentVariables("USER") = CurrentUser
+        start.EnvironmentVariables("USER") = UserName
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         start.EnvironmentVariables.Remove("XDG_DATA_HOME")
         Using program As Process = Process.Start(start)
