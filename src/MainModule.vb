@@ -81,6 +81,10 @@ Public Class FSKPortSettingsXML
     End Property
 
     Public Sub Save()
+        ' An older file may lack a column; it is added so every value is saved.
+        For Each column As String In {"comportName", "comportNumber", "FSKSignal", "PTTSignal", "InvertFSK", "InvertPTT", "SoftFSK"}
+            If Not comPort_ds.Tables(0).Columns.Contains(column) Then comPort_ds.Tables(0).Columns.Add(column)
+        Next
         comPort_ds.Tables(0).Rows(0).Item("comportName") = m_comportName
         comPort_ds.Tables(0).Rows(0).Item("comportNumber") = m_comportNumber
         comPort_ds.Tables(0).Rows(0).Item("FSKSignal") = m_fskSignal.ToString

@@ -15,12 +15,14 @@ Public Class MigrateFSKPortTests
         Dim original As String = Settings("COM3", "maybe", "False")
         Dim settingsFile As String = tree.AddSettings("bob", original)
         Dim backup As String = tree.AddSettings("bob", Settings("COM9", "True", "True"), "Old")
+        Dim olderFile As String = tree.AddSettings("dave", Settings("COM4", "True", "False").Replace("<SoftFSK>False</SoftFSK>", ""))
         tree.UserName = "Current"
 
         Assert.Equal(0, tree.Run("carol"))
 
         Assert.Equal(original, File.ReadAllText(backup))
         Assert.Equal({"COM3", "3", "2", "0", "True", "False", "False"}, ProfileTree.Values(settingsFile))
+        Assert.Equal({"COM4", "3", "2", "0", "True", "True", "True"}, ProfileTree.Values(olderFile))
         Assert.Contains("<xs:schema", File.ReadAllText(settingsFile))
     End Sub
 
