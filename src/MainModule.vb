@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text.RegularExpressions
 ''' <summary>
 ''' Loads and saves the single settings row of one fskportsettings.xml file.
 ''' </summary>
