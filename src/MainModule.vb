@@ -159,9 +159,8 @@ Module MainModule
     ' C:\Users\name\AppData\Local gives C:\Users\ and \AppData\Local, so the same tail can be
     ' joined to every profile folder.
     Dim userProfile As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
-    Dim userRootSplit() As String = {userProfile.Substring(0, userProfile.Length - Path.GetFileName(userProfile).Length), usersRoot.Substring(userProfile.Length)}
-    Dim rootDir As String = userRootSplit(0)
-    Dim userFolder As String = userRootSplit(1)
+    Dim rootDir As String = userProfile.Substring(0, userProfile.Length - Path.GetFileName(userProfile).Length)
+    Dim userFolder As String = usersRoot.Substring(userProfile.Length)
     Dim dirInfo As New DirectoryInfo(rootDir)
     Dim SADir As String
     For Each dir As DirectoryInfo In dirInfo.GetDirectories
