@@ -154,13 +154,13 @@ Module MainModule
   Public Sub Main(ByVal args() As String)
     ' An account argument is required; without one this throws before any profile is touched.
     Dim softAccount As String = args(0)
-    Dim usersRoot As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+    Dim localAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
     ' Splits the local application data path at the current user's profile folder, e.g.
     ' C:\Users\name\AppData\Local gives C:\Users\ and \AppData\Local, so the same tail can be
     ' joined to every profile folder.
     Dim userProfile As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
     Dim rootDir As String = userProfile.Substring(0, userProfile.Length - Path.GetFileName(userProfile).Length)
-    Dim userFolder As String = usersRoot.Substring(userProfile.Length)
+    Dim userFolder As String = localAppData.Substring(userProfile.Length)
     Dim dirInfo As New DirectoryInfo(rootDir)
     Dim SADir As String
     For Each dir As DirectoryInfo In dirInfo.GetDirectories
